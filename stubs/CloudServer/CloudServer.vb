@@ -61,7 +61,7 @@ Public Class CloudServer
         ElseIf (p_Path = "/documents") Then
             Dim p_Query As Specialized.NameValueCollection = p_Request.QueryString
             p_Answer = m_Documents.Where(Function(d) d.HID = p_Query("hid") AndAlso d.DocCat = CInt(p_Query("cat")) AndAlso d.DocWid = CInt(p_Query("wid"))) _
-                                  .Select(Function(d) New With {d.ID, d.Name, d.Ext, d.Kurzinfo, d.CRDAT})
+                                  .Select(Function(d) New With {d.ID, d.Name, d.CRDAT})
         Else
             p_Answer = m_Documents.FirstOrDefault(Function(d) "/documents/" & d.ID = p_Path)
             If (p_Answer Is Nothing) Then
