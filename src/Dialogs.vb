@@ -96,7 +96,7 @@ Public Class Dialogs
         ' HID-Dialog:
         Dim p_HID As String = Dialogs.GetDocumentDialog_SelectHID(cloudService, username, passwort, errorMsg, pOwner)
         ' In VB, Nothing compares equal to String.Empty. A cancelled HID dialog therefore also
-        ' lands in the Else branch and gets this message.
+        ' lands in the Else branch, where errorMsg stays Nothing.
         If (p_HID <> String.Empty) Then
             Dim p_HidWithCatAndWid As Tuple(Of Integer, Integer) = Dialogs.GetDocumentDialog_SelectCatAndWid(cloudService, username, passwort, errorMsg, pOwner)
 
@@ -104,11 +104,11 @@ Public Class Dialogs
                 ' Format is HID~CAT~WID, e.g. HID "A1", category 7, type 3 gives "A1~7~3".
                 Return p_HID & "~" & p_HidWithCatAndWid.Item1.ToString() & "~" & p_HidWithCatAndWid.Item2.ToString()
             Else
-                errorMsg = "Es wurde keine Kategorie ausgewählt"
+                If (errorMsg IsNot Nothing) Then errorMsg = "Es wurde keine Kategorie ausgewählt"
                 Return Nothing
             End If
         Else
-            errorMsg = "Es wurde keine HID ausgewählt"
+            If (errorMsg IsNot Nothing) Then errorMsg = "Es wurde keine HID ausgewählt"
             Return Nothing
         End If
     End Function
@@ -404,14 +404,17 @@ Public Class Dialogs
         p_Document.Aktenzeichnung = aktenzeichnung
 
         ' The handler is attached before the upload starts so early progress reaches the window.
-        ' It is removed afterwards so later transfers on the same service do not update a closed
-        ' window.
+        ' It is removed afterwards, also when the upload fails, so later transfers on the same
+        ' service do not update a closed window.
         AddHandler cloudService.ProgressChanged, progressHandler
         progressWindow.Show()
-        Dim result As Integer = Await cloudService.UploadAsync(p_Document)
-        RemoveHandler cloudService.ProgressChanged, progressHandler
-        progressWindow.Close()
-        Return result
+        Try
+            Dim result As Integer = Await cloudService.UploadAsync(p_Document)
+            Return result
+        Finally
+            RemoveHandler cloudService.ProgressChanged, progressHandler
+            progressWindow.Close()
+        End Try
     End Function
 
     Public Shared Async Function DownloadFileAsyncWithProgressBar(cloudService As CloudServices, tdocId As Integer) As Task(Of Document)
@@ -419,13 +422,16 @@ Public Class Dialogs
         ' docId is ignored, so the bar follows every ProgressChanged event of this service while
         ' the download runs.
         Dim progressHandler = Sub(docId As Integer, progress As Double) progressWindow.SetCurrentProgress(progress)
-        ' Attached before the download and removed after it, so only this transfer drives the
-        ' window.
+        ' Attached before the download and removed after it, also when it fails, so only this
+        ' transfer drives the window.
         AddHandler cloudService.ProgressChanged, progressHandler
         progressWindow.Show()
-        Dim result As Document = Await cloudService.DownloadAsync(tdocId)
-        RemoveHandler cloudService.ProgressChanged, progressHandler
-        progressWindow.Close()
-        Return result
+        Try
+            Dim result As Document = Await cloudService.DownloadAsync(tdocId)
+            Return result
+        Finally
+            RemoveHandler cloudService.ProgressChanged, progressHandler
+            progressWindow.Close()
+        End Try
     End Function
 End Class
