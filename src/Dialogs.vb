@@ -98,11 +98,11 @@ Public Class Dialogs
         ' In VB, Nothing compares equal to String.Empty. A cancelled HID dialog therefore also
         ' lands in the Else branch, where errorMsg stays Nothing.
         If (p_HID <> String.Empty) Then
-            Dim p_HidWithCatAndWid As Tuple(Of Integer, Integer) = Dialogs.GetDocumentDialog_SelectCatAndWid(cloudService, username, passwort, errorMsg, pOwner)
+            Dim p_CatAndWid As Tuple(Of Integer, Integer) = Dialogs.GetDocumentDialog_SelectCatAndWid(cloudService, username, passwort, errorMsg, pOwner)
 
-            If (p_HidWithCatAndWid IsNot Nothing) Then
+            If (p_CatAndWid IsNot Nothing) Then
                 ' Format is HID~CAT~WID, e.g. HID "A1", category 7, type 3 gives "A1~7~3".
-                Return p_HID & "~" & p_HidWithCatAndWid.Item1.ToString() & "~" & p_HidWithCatAndWid.Item2.ToString()
+                Return p_HID & "~" & p_CatAndWid.Item1.ToString() & "~" & p_CatAndWid.Item2.ToString()
             Else
                 If (errorMsg IsNot Nothing) Then errorMsg = "Es wurde keine Kategorie ausgewählt"
                 Return Nothing
