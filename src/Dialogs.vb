@@ -140,7 +140,7 @@ Public Class Dialogs
                                 Dim p_DokStr As String = CType(p_CurrentDokId, String)
                                 Dim p_DokInt As Integer = 0
                                 If (Integer.TryParse(p_DokStr, p_DokInt)) Then
-                                    Return cloudService.Download(CType(p_CurrentDokId, Integer))
+                                    Return cloudService.Download(p_DokInt)
                                 End If
                             End If
 
@@ -254,13 +254,12 @@ Public Class Dialogs
                     Dim p_DocID As String = p_Dialog2.GetSelectedDocID()
 
                     If (p_DocID IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(p_DocID)) Then
-                        Dim p_DocumentID As String = p_DocID
                         Dim p_DocumentIdInteger As Integer = 0
                         ' Only an ID that parses as Integer is downloaded. Anything else falls
                         ' through to the message below.
-                        If (Integer.TryParse(p_DocumentID, p_DocumentIdInteger)) Then
+                        If (Integer.TryParse(p_DocID, p_DocumentIdInteger)) Then
                             ' ==> Alles passt
-                            Return cloudService.Download(CType(p_DocID, Integer))
+                            Return cloudService.Download(p_DocumentIdInteger)
                         End If
                     End If
 
@@ -409,8 +408,7 @@ Public Class Dialogs
         AddHandler cloudService.ProgressChanged, progressHandler
         progressWindow.Show()
         Try
-            Dim result As Integer = Await cloudService.UploadAsync(p_Document)
-            Return result
+            Return Await cloudService.UploadAsync(p_Document)
         Finally
             RemoveHandler cloudService.ProgressChanged, progressHandler
             progressWindow.Close()
@@ -427,8 +425,7 @@ Public Class Dialogs
         AddHandler cloudService.ProgressChanged, progressHandler
         progressWindow.Show()
         Try
-            Dim result As Document = Await cloudService.DownloadAsync(tdocId)
-            Return result
+            Return Await cloudService.DownloadAsync(tdocId)
         Finally
             RemoveHandler cloudService.ProgressChanged, progressHandler
             progressWindow.Close()
