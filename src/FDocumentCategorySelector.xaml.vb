@@ -48,7 +48,7 @@ Public Class FDocumentCategorySelector
 
             ' CATID and CAT are the same for every row. Only WORDID and WORD vary with the enum
             ' value.
-            p_DataRow("CATID") = 4224
+            p_DataRow("CATID") = CType(CloudServices.DOC_CAT.Dokumentenaustausch, Integer)
             p_DataRow("CAT") = [Enum].GetName(GetType(CloudServices.DOC_CAT), CloudServices.DOC_CAT.Dokumentenaustausch)
             p_DataRow("WORDID") = CType(wid, Integer)
             p_DataRow("WORD") = [Enum].GetName(GetType(CloudServices.DOC_WID), wid)
